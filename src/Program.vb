@@ -39,6 +39,12 @@ Module Program
                     ArrayToString(ShellMenu.StartupCommand.FilesDirectoriesDrivesAddresses) + vbCrLf + vbCrLf + _
                         "No operations were made under files, listed above," + vbCrLf + _
                             "because this command is for demonstration purposes only.", "Command execution completed successfully")
+        ElseIf ShellMenu.StartupCommand.IsIncludingArgument("some_command_line_argument") = True Then
+            MessageBox.Show("Command ""JPG, GIF, PNG files only"" execution " + vbCrLf + _
+                "successfully completed for following files and folders:" + vbCrLf + vbCrLf + _
+                    ArrayToString(ShellMenu.StartupCommand.FilesDirectoriesDrivesAddresses) + vbCrLf + vbCrLf + _
+                        "No operations were made under files, listed above," + vbCrLf + _
+                            "because this command is for demonstration purposes only.", "Command execution completed successfully")
         ElseIf ShellMenu.StartupCommand.IsIncludingArgument("uninstall") = True Then
             ' Uninstall runs before the message, so the confirmation appears only if it returns
             ' without throwing.

@@ -66,14 +66,17 @@ Public Class ProgramTests
     End Sub
 
     <Test>
-    Public Sub SavedCommandLineStartsCommand1WithTheClickedPath()
+    Public Sub SavedCommandLinesStartTheirCommandsWithTheClickedPath()
         PlainStart()
         Dim commandLine = Registry.CurrentUser.OpenSubKey(Files + "\ShellMenuDemoSimple.01\command").GetValue("").ToString()
+        Dim imageCommandLine = Registry.CurrentUser.OpenSubKey(Files + "\ShellMenuDemoSimple.08\command").GetValue("").ToString()
 
         Dim message = Launch(commandLine.Replace("%1", "/some/folder with space"))
+        Dim imageMessage = Launch(imageCommandLine.Replace("%1", "/pictures/a.jpg"))
 
         StringAssert.Contains("Command ""#1"" execution", message)
         StringAssert.Contains(vbLf + "/some/folder with space, " + vbLf, message.Replace(vbCr, ""))
+        StringAssert.Contains(vbLf + "/pictures/a.jpg, " + vbLf, imageMessage.Replace(vbCr, ""))
     End Sub
 
     <Test>
