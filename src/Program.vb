@@ -110,14 +110,13 @@ Module Program
         item2.IsBold = True
 
         ' This item will show submenu
-        Dim item3 As ShellMenuItem = Nothing
         ' This parent has no command; it only holds the item added next, which names it as its
         ' fifth argument.
-        item3 = AllMenuItemsList.Add("Menu item with submenu", _
+        Dim item3 As ShellMenuItem = AllMenuItemsList.Add("Menu item with submenu", _
                         Nothing, _
                         ShellMenuItemIcon.Arrow3DBlue)
-        ' The fourth argument, left Nothing here, is the slot item4 below fills with its file-type
-        ' list.
+        ' The fourth argument, left Nothing here, is the slot the JPG, GIF, PNG item below fills with
+        ' its file-type list.
         AllMenuItemsList.Add("First sub-menu item - Run Command #4", _
                         ShellMenuItemCommand.ToRunThisProgram("command4"), _
                         ShellMenuItemIcon.CubeRainbow, _
@@ -125,7 +124,7 @@ Module Program
                         item3)
 
         'Show this menu item only for *.jpg, *.gif and *.png
-        Dim item4 As ShellMenuItem = AllMenuItemsList.Add( _
+        AllMenuItemsList.Add( _
             "This menu item is shown only for JPG, GIF, PNG files", _
             ShellMenuItemCommand.ToRunThisProgram("some_command_line_argument"), _
             ShellMenuItemIcon.Default, _
