@@ -95,24 +95,24 @@ Module Program
 
         ' Add returns the created item, which is kept so its flags can be changed before
         ' SaveChanges writes the list out.
-        Dim item1 As ShellMenuItem = AllMenuItemsList.Add( _
+        Dim disabledItem As ShellMenuItem = AllMenuItemsList.Add( _
            "Disabled menu item", _
              Nothing)
         ' ItemCommand can be Nothing here
 
-        item1.IsEnabled = False
+        disabledItem.IsEnabled = False
 
         ' This item is bold
-        Dim item2 As ShellMenuItem = AllMenuItemsList.Add( _
+        Dim boldItem As ShellMenuItem = AllMenuItemsList.Add( _
             "Bold Menu Item", _
             ShellMenuItemCommand.ToRunThisProgram("command3"))
 
-        item2.IsBold = True
+        boldItem.IsBold = True
 
         ' This item will show submenu
         ' This parent has no command; it only holds the item added next, which names it as its
         ' fifth argument.
-        Dim item3 As ShellMenuItem = AllMenuItemsList.Add("Menu item with submenu", _
+        Dim submenuParentItem As ShellMenuItem = AllMenuItemsList.Add("Menu item with submenu", _
                         Nothing, _
                         ShellMenuItemIcon.Arrow3DBlue)
         ' The fourth argument, left Nothing here, is the slot the JPG, GIF, PNG item below fills with
@@ -121,7 +121,7 @@ Module Program
                         ShellMenuItemCommand.ToRunThisProgram("command4"), _
                         ShellMenuItemIcon.CubeRainbow, _
                         Nothing, _
-                        item3)
+                        submenuParentItem)
 
         'Show this menu item only for *.jpg, *.gif and *.png
         AllMenuItemsList.Add( _
